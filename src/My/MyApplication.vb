@@ -639,6 +639,8 @@ printerSet:
 						Else
 							result.RemoveAt(0)
 						End If
+					Else
+						result.RemoveAt(0)
 					End If
 				End If
 			End If

@@ -51,6 +51,19 @@ Namespace My
     <Global.Microsoft.VisualBasic.HideModuleNameAttribute(),  _
      Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
      Global.System.Runtime.CompilerServices.CompilerGeneratedAttribute()>  _
+    Friend Module MySettingsProperty
+        
+        <Global.System.ComponentModel.Design.HelpKeywordAttribute("My.Settings")>  _
+        Friend ReadOnly Property Settings() As Global.EISCR2011Viewer.My.MySettings
+            Get
+                Return Global.EISCR2011Viewer.My.MySettings.Default
+            End Get
+        End Property
+    End Module
+    
+    <Global.Microsoft.VisualBasic.HideModuleNameAttribute(),  _
+     Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+     Global.System.Runtime.CompilerServices.CompilerGeneratedAttribute()>  _
     Friend Module RegistrySettingsProperty
         
         <Global.System.ComponentModel.Design.HelpKeywordAttribute("My.RegistrySettings")>  _
