@@ -17,6 +17,13 @@ Friend Module Harness
     ' The run-log data source of the README's setup.
     Friend Const Dsn As String = "EIS", Database As String = "eis", User As String = "eis", Password As String = "eis-pass"
 
+    ' This process's own registry and home, so that no test touches the machine's.
+    Sub New()
+        Dim home As String = NewHome()
+        Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(home, "registry"))
+        Environment.SetEnvironmentVariable("HOME", home)
+    End Sub
+
     Private ReadOnly Here As String = AppDomain.CurrentDomain.BaseDirectory.TrimEnd(Path.DirectorySeparatorChar)
     Private ReadOnly Root As String = Path.GetFullPath(Path.Combine(Here, "..", "..", "..", "..", ".."))
     Private ReadOnly Exe As String = Path.Combine(Root, "src", "bin", Path.GetFileName(Path.GetDirectoryName(Here)), "net48", "EISCR2011Viewer.exe")
@@ -39,7 +46,7 @@ Friend Module Harness
 
     ''' <summary>Runs the viewer to its end; with waitFor, ends it once its log holds that text (its window stays open).</summary>
     Friend Function Start(home As String, arguments As String, Optional waitFor As String = Nothing) As Run
-        Dim info As New ProcessStartInfo("mono", """" & Exe & """ " & arguments) With {.UseShellExecute = False, .RedirectStandardOutput = True}
+        Dim info As New ProcessStartInfo("mono", """" & Exe & """ " & arguments) With {.UseShellExecute = False, .RedirectStandardOutput = True, .WorkingDirectory = home}
         info.EnvironmentVariables("HOME") = home
         info.EnvironmentVariables("MONO_REGISTRY_PATH") = Path.Combine(home, "registry")
         Dim run As New Run
@@ -70,9 +77,9 @@ Friend Module Harness
     End Function
 
     ''' <summary>A control file for the sample report with these parameters and settings.</summary>
-    Friend Function ReportControlFile(home As String, parameters As String, settings As String, Optional variables As String = "") As String
+    Friend Function ReportControlFile(home As String, parameters As String, settings As String, Optional variables As String = "", Optional report As String = Nothing) As String
         Return ControlFile(home, "Version=""2.1"" Module=""EISCRView""",
-                           "<Variables>" & variables & "</Variables><EISCRView><Report FilePath=""" & SampleReport & """><Parameters>" &
+                           "<Variables>" & variables & "</Variables><EISCRView><Report FilePath=""" & If(report, SampleReport) & """><Parameters>" &
                            parameters & "</Parameters></Report><Settings>" & settings & "</Settings></EISCRView>")
     End Function
 
