@@ -22,6 +22,7 @@ Friend Module Harness
         Dim home As String = NewHome()
         Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(home, "registry"))
         Environment.SetEnvironmentVariable("HOME", home)
+        Trace.AutoFlush = True
     End Sub
 
     Private ReadOnly Here As String = AppDomain.CurrentDomain.BaseDirectory.TrimEnd(Path.DirectorySeparatorChar)
