@@ -109,8 +109,7 @@ Public Class JobTests
     <Theory>
     <InlineData("<Printer Name=""Warehouse"" Force=""Require""/>", "2024", "Printed 1 copy of ""Monthly Sales"" on Warehouse (DefaultPaperOrientation): Region=NORTH; Year=2024; Detail=", 0)>
     <InlineData("<Printer Name=""Nowhere"" Force=""Require""/>", "2024", "could not select the required printer", 254)>
-    <InlineData("<Printer Name=""Nowhere""/>", "2024", "Using Default Printer", 0)>
-    <InlineData("<Printer Name=""Nowhere""/>", "2024", "on Office", 0)>
+    <InlineData("<Printer Name=""Nowhere""/>", "2024", "Using Default Printer|on Office", 0)>
     <InlineData("<Printer Name=""(From Report)""/>", "2024", "on Warehouse", 0)>
     <InlineData("", Nothing, "No value provided for the report parameter {?Year}", 254)>
     <InlineData("", "soon", "Wrong Parameter Datatype", 254)>
@@ -118,7 +117,9 @@ Public Class JobTests
         Dim home As String = ConnectedHome()
         Dim parameters As String = "<Parameter Name=""Region"" Value=""North""/>" & If(year Is Nothing, "", "<Parameter Name=""Year"" Value=""" & year & """/>")
         Dim run As Run = Start(home, ReportControlFile(home, parameters, "<Window Preview=""No""/>" & printer))
-        Assert.Contains(expected, run.Output & run.Log)
+        For Each part As String In expected.Split("|"c)
+            Assert.Contains(part, run.Output & run.Log)
+        Next
         Assert.Equal(exitCode, run.ExitCode)
     End Sub
 
