@@ -46,7 +46,8 @@ Namespace CrystalDecisions.CrystalReports.Engine
 
     ''' <summary>A printer name that this machine lacks is refused, and the old name stays.</summary>
     Public Class PrintOptions
-        Private mPrinterName As String = ""
+        ' Starts at the report's saved printer (ReportDocument.Load).
+        Friend mPrinterName As String = ""
 
         Public Property PaperOrientation As PaperOrientation
 
@@ -64,10 +65,6 @@ Namespace CrystalDecisions.CrystalReports.Engine
                 Throw New COMException("Invalid printer specified.", -2147483135)
             End Set
         End Property
-
-        Friend Sub New(savedPrinter As String)
-            mPrinterName = savedPrinter
-        End Sub
     End Class
 
     Public Class ReportDocument
@@ -76,14 +73,14 @@ Namespace CrystalDecisions.CrystalReports.Engine
         Public ReadOnly Property DataDefinition As New DataDefinition
         Public ReadOnly Property Database As New Database
         Public ReadOnly Property DataSourceConnections As New List(Of ConnectionInfo)
-        Public Property PrintOptions As New PrintOptions("")
+        Public ReadOnly Property PrintOptions As New PrintOptions
 
         Public Sub Load(filename As String, openMethod As OpenReportMethod)
             Dim doc As New XmlDocument()
             doc.Load(filename)
             Dim root As XmlElement = doc.DocumentElement
             SummaryInfo.ReportTitle = root.GetAttribute("Title")
-            PrintOptions = New PrintOptions(root.GetAttribute("Printer"))
+            PrintOptions.mPrinterName = root.GetAttribute("Printer")
             For Each node As XmlElement In root.SelectNodes("Connection")
                 Dim connection As New ConnectionInfo With {
                     .Type = [Enum].Parse(GetType(ConnectionInfoType), node.GetAttribute("Type")),
