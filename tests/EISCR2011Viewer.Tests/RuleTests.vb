@@ -23,6 +23,12 @@ Public Class RuleTests
         Assert.Equal(expected, New ParsedString(raw).ToString())
     End Sub
 
+    <Fact>
+    Public Sub ParsedStringVariableReadsBackAsSet()
+        ParsedString.Variable("User") = "ops{night}"
+        Assert.Equal("ops{night}", ParsedString.Variable("User"))
+    End Sub
+
     <Theory>
     <InlineData("Yes", True, True)>
     <InlineData("no", True, False)>

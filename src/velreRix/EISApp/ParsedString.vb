@@ -47,7 +47,7 @@ Namespace velreRix.EISApp
             If (returnValue Is Nothing) Then
                Return String.Empty
             Else
-               Return returnValue.Replace(Chr(0), Chr(0))
+               Return returnValue.Replace(Chr(0).ToString(), String.Empty)
             End If
          End Get
          Set(value As String)
