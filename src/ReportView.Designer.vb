@@ -9,6 +9,7 @@ Partial Class ReportView
             If disposing AndAlso components IsNot Nothing Then
                 components.Dispose()
             End If
+            If disposing AndAlso rptdoc IsNot Nothing Then rptdoc.Close()
         Finally
             MyBase.Dispose(disposing)
         End Try

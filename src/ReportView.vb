@@ -31,12 +31,13 @@ Public Class ReportView
             Dim pf As CrystalDecisions.Shared.ParameterField = rptdoc.ParameterFields(pair.Key)
 
             Try
-                ' Values are passed upper-cased, and a Nothing field is skipped.
-                If pf IsNot Nothing Then pf.CurrentValues.AddValue(pair.Value.ToString.ToUpper)
+                ' Values are passed upper-cased, and a Nothing field or value is skipped.
+                If pf IsNot Nothing AndAlso pair.Value IsNot Nothing Then pf.CurrentValues.AddValue(pair.Value.ToString.ToUpper)
             Catch ex As Runtime.InteropServices.COMException When ex.ErrorCode = -2147213303
                 My.Application.ShowMessage( _
                     String.Format("The report parameter {{?{0}}} is a {1}. The provided value ({2}) cannot be interpreted as a {1}.", pair.Key, [Enum].GetName(GetType(CrystalDecisions.Shared.ParameterValueKind), pf.ParameterValueType), pair.Value.ToString), _
                     "Crystal Reports - Error Interpreting Parameter", MessageBoxIcon.Error)
+                rptdoc.Close()
                 rptdoc = Nothing
                 Exit Sub
             End Try
@@ -112,7 +113,7 @@ Public Class ReportView
         If CRViewer.ReportSource Is Nothing Then
             If rptdoc Is Nothing Then
                 Me.Close()
-                Environment.ExitCode = 0
+                Environment.ExitCode = -2
                 Exit Sub
             Else
                 CRViewer.ReportSource = rptdoc

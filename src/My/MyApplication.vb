@@ -497,6 +497,7 @@ Partial Class MyApplication
 						Else
 							If String.IsNullOrEmpty(param.ReportName) AndAlso myReportDocument.DataDefinition.ParameterFields(param.Name).ParameterFieldUsage2 <> ParameterFieldUsage2.Unknown Then
 								Me.ShowMessage("No value provided for the report parameter {?" & param.Name & "}. To print direct to a printer, all parameters must be provided.", "Crystal Reports - Missing Parameter", MessageBoxIcon.Error)
+								myReportDocument.Close()
 								myReportDocument = Nothing
 								Exit Sub
 							End If
@@ -504,6 +505,7 @@ Partial Class MyApplication
 					Catch ex As System.Runtime.InteropServices.COMException When ex.ErrorCode = -2147213303
 						Me.ShowMessage("The report parameter {?" & param.Name & "} is a " & System.Enum.GetName(GetType(ParameterValueKind), param.ParameterValueType) & ". The provided value (" & value.ToString & ") cannot be interpreted as a " & System.Enum.GetName(GetType(ParameterValueKind), param.ParameterValueType) & ".", _
 						 "Crystal Reports - Wrong Parameter Datatype", MessageBoxIcon.Error)
+						myReportDocument.Close()
 						myReportDocument = Nothing
 						Exit Sub
 					End Try
@@ -529,6 +531,7 @@ printerSet:
 							 "Please contact support if this problem persists.", _
 							 "Crystal Reports - Printer Error", _
 							 MessageBoxIcon.Error)
+							myReportDocument.Close()
 							myReportDocument = Nothing
 							Exit Sub
 						Else
@@ -568,6 +571,7 @@ printerSet:
 					 "Crystal Reports - No Connection", _
 					 MessageBoxIcon.Error)
 				End Try
+				myReportDocument.Close()
 			Else
 				'''' Kronos Control File Init or Update '''''
 				If appControlFile.AltSettings IsNot String.Empty Then

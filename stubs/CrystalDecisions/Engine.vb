@@ -111,6 +111,10 @@ Namespace CrystalDecisions.CrystalReports.Engine
             DataDefinition.ParameterFields = ParameterFields
         End Sub
 
+        ''' <summary>Releases the report; the stand-in keeps no temp copy or engine handle, so there is nothing to free.</summary>
+        Public Sub Close()
+        End Sub
+
         ''' <summary>Opens each SQL connection, as the report does to read its data; one that fails gives LogOnException.</summary>
         Friend Sub FetchData()
             For Each connection As ConnectionInfo In DataSourceConnections

@@ -67,7 +67,7 @@ Public Class JobTests
 
     <Fact>
     Public Sub PreviewFromTheLegacyCommandLine()
-        Dim arguments As New ReadOnlyCollection(Of String)({SampleReport, "?Region=xNorth", "??Zoom=150%", "??GroupTree=Show", "??Refresh=Off", "??ParamPrompt=Once",
+        Dim arguments As New ReadOnlyCollection(Of String)({SampleReport, "?Region=xNorth", "?Year=x", "??Zoom=150%", "??GroupTree=Show", "??Refresh=Off", "??ParamPrompt=Once",
                                                           "??PageOrientation=Landscape", "??WindowState=Maximized", "??DrillDown=On", "??ConnectionFrom=Database"})
         Using form As ReportView = Preview(New EISCRView(arguments))
             Assert.Equal("Crystal Report - Monthly Sales [EIS\eis]", form.Text)
@@ -75,6 +75,7 @@ Public Class JobTests
             Assert.Equal(CrystalDecisions.Shared.PaperOrientation.Landscape, CType(form.CRViewer.ReportSource, ReportDocument).PrintOptions.PaperOrientation)
             Dim shown As String = form.CRViewer.Text
             Assert.Contains("Region: NORTH", shown)
+            Assert.Contains("Year: " & Environment.NewLine, shown)
             Assert.Contains("Zoom: 150%", shown)
             Assert.Contains("Group tree: shown", shown)
             Assert.Contains("Buttons: Group tree, Drill-down", shown)
@@ -96,6 +97,10 @@ Public Class JobTests
             Assert.Contains("Group tree: hidden", shown)
             Assert.EndsWith("Buttons: ", shown)
         End Using
+        file = ControlFile(home, "Version=""2.1"" Module=""EISCRView""", "<EISCRView><Report FilePath=""" & SampleReport & """/></EISCRView>")
+        Using form As ReportView = Preview(New EISCRView(New FileInfo(file), 13))
+            Assert.Contains("Zoom: page width", form.CRViewer.Text)
+        End Using
     End Sub
 
     <Fact>
@@ -103,7 +108,7 @@ Public Class JobTests
         Dim run As Run = Start(ConnectedHome(), SampleReport & " ?Year=xabc")
         Assert.Contains("Crystal Reports - Error Interpreting Parameter", run.Log)
         Assert.Contains("{?Year} is a NumberParameter", run.Log)
-        Assert.Equal(0, run.ExitCode)
+        Assert.Equal(254, run.ExitCode)
     End Sub
 
     <Theory>

@@ -19,7 +19,7 @@ Public Class RuleTests
         ParsedString.Variable("Braced") = "${Name}"
         Dim file As New XmlDocument()
         file.LoadXml("<EISApp><Variables><Variable Name=""FromFile"">filed</Variable><Variable Name=""System::Today"">1999-12-31</Variable><Variable>no name</Variable></Variables></EISApp>")
-        ParsedString.LoadVariablesFromXML(file.DocumentElement)
+        Assert.True(ParsedString.LoadVariablesFromXML(file.DocumentElement))
         Assert.Equal(expected, New ParsedString(raw).ToString())
     End Sub
 
@@ -64,7 +64,7 @@ Public Class RuleTests
     <InlineData("??Zoom=80%%", "Zoom=80")>
     <InlineData("??GroupTree=Off", "GroupTree=Disabled")>
     <InlineData("??GroupTree=Maybe", "GroupTree=Hidden")>
-    <InlineData("??Refresh", "Refresh=False")>
+    <InlineData("??Refresh", "Refresh=True")>
     <InlineData("??ParamPrompt=Always", "Prompt=StartupAndRefresh")>
     <InlineData("??PageOrientation=portrait", "Orientation=Portrait")>
     <InlineData("??WindowState=Maximized", "State=Maximized")>

@@ -101,6 +101,7 @@ Namespace velreRix.EISApp
                End If
             End If
          Next variableNode
+         Return True
       End Function
    End Class
 End Namespace

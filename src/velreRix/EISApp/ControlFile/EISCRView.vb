@@ -548,7 +548,9 @@ Namespace velreRix.EISApp.ControlFile
          Else
             Me.AltSettings = String.Empty
             Me.Report = New EISCRViewReport(mModuleNode.SelectSingleNode("Report"))
-            Me.Settings = New EISCRViewSettings(mModuleNode.SelectSingleNode("Settings"))
+            ' A missing Settings element leaves every section at its defaults.
+            node = mModuleNode.SelectSingleNode("Settings")
+            Me.Settings = If(node Is Nothing, New EISCRViewSettings(), New EISCRViewSettings(node))
          End If
       End Sub
 
@@ -607,7 +609,7 @@ Namespace velreRix.EISApp.ControlFile
                      End If
                   ElseIf (legacyArg(0).Equals("?Refresh", StringComparison.CurrentCultureIgnoreCase)) Then
                      ' Default is "On"
-                     Me.Settings.Window.AllowRefresh = (legacyArg.Length > 1 AndAlso Not legacyArg(1).Equals("Off", StringComparison.CurrentCultureIgnoreCase))
+                     Me.Settings.Window.AllowRefresh = (legacyArg.Length < 2 OrElse Not legacyArg(1).Equals("Off", StringComparison.CurrentCultureIgnoreCase))
                   ElseIf (legacyArg(0).Equals("?ParamPrompt", StringComparison.CurrentCultureIgnoreCase)) Then
                      ' Default is "Startup+Refresh"
                      If (legacyArg.Length > 1 AndAlso legacyArg(1).Equals("Once", StringComparison.CurrentCultureIgnoreCase)) Then
@@ -626,7 +628,7 @@ Namespace velreRix.EISApp.ControlFile
                      ElseIf (legacyArg.Length > 1 AndAlso legacyArg(1).Equals("Landscape", StringComparison.CurrentCultureIgnoreCase)) Then
                         Me.Settings.Page.Orientation = EISCRViewSettings.PageSettings.PaperOrientation.Landscape
                      Else
-                        Throw New AbortWithMessageException("Unrecognized page orientation """ & legacyArg(1) & """. Should be ""Portrait"" or ""Landscape"".", "Crystal Reports", MessageBoxIcon.Exclamation)
+                        Throw New AbortWithMessageException("Unrecognized page orientation """ & If(legacyArg.Length > 1, legacyArg(1), String.Empty) & """. Should be ""Portrait"" or ""Landscape"".", "Crystal Reports", MessageBoxIcon.Exclamation)
                      End If
                   ElseIf (legacyArg(0).Equals("?Zoom", StringComparison.CurrentCultureIgnoreCase)) Then
                      If (legacyArg.Length > 1 AndAlso legacyArg(1).Equals("Width", StringComparison.CurrentCultureIgnoreCase)) Then
