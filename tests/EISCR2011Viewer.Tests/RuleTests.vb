@@ -123,6 +123,8 @@ Public Class RuleTests
     <InlineData("DefaultZoom", "fullpage", "False FullPage")>
     <InlineData("DefaultZoom", "huge", "False PageWidth")>
     Public Sub RegistrySettingsAreRead(name As String, value As Object, expected As String)
+        ' The shared Default reads the registry once; it is read before the key is written, so the in-process previews never see it.
+        Runtime.CompilerServices.RuntimeHelpers.RunClassConstructor(GetType(Global.EISCR2011Viewer.My.RegistrySettings).TypeHandle)
         Using key As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\velreRix\Crystal Reports Viewer\2011")
             key.SetValue(name, value)
         End Using
