@@ -90,9 +90,9 @@ Namespace velreRix.EISApp.ControlFile
                                                     "Invalid Control Attribute",
                                                     MessageBoxIcon.Exclamation)
             End If
-            ' Only major 2 with minor 0 or 1 is accepted, the same limits as the constants below.
+            ' Only the supported major version with a minor up to the supported one is accepted, so
             ' "2.2" and "3.0" are rejected.
-            If 2 <> majVer OrElse 1 < minVer Then
+            If SCHEMA_VERSION_MAJOR <> majVer OrElse SCHEMA_VERSION_MINOR < minVer Then
                 Throw New AbortWithMessageException("The schema version specified in the control file cannot be interpreted by this program.",
                                                     "Invalid Schema Version",
                                                     MessageBoxIcon.Exclamation)
