@@ -82,9 +82,9 @@ Public Class ReportView
 
                 Dim bHasParams As Boolean = False
                 For Each pf As CrystalDecisions.Shared.ParameterField In rptdoc.ParameterFields
-                    ' A field counts as a prompting parameter when its usage has a bit of mask 24
-                    ' set. The panel button also needs refresh allowed.
-                    If (CInt(pf.ParameterFieldUsage2) And 24) <> 0 Then
+                    ' A field counts as a prompting parameter when it is shown or editable on the
+                    ' panel. The panel button also needs refresh allowed.
+                    If (pf.ParameterFieldUsage2 And (CrystalDecisions.Shared.ParameterFieldUsage2.ShowOnPanel Or CrystalDecisions.Shared.ParameterFieldUsage2.EditableOnPanel)) <> 0 Then
                         bHasParams = True
                         Exit For
                     End If
