@@ -463,7 +463,7 @@ Namespace velreRix.EISApp.ControlFile
             ' Quotes are trimmed from both ends first, so a quoted "C:\My Reports\a.rpt" becomes
             ' the bare path before it is resolved against the current directory. An invalid path
             ' throws out of this constructor.
-            Me.FilePath = IO.Path.GetFullPath(rptFilePath.Trim(CChar("""")))
+            Me.FilePath = IO.Path.GetFullPath(rptFilePath.Trim(""""c))
             SetReportVariables()
          End Sub
 
@@ -640,7 +640,7 @@ Namespace velreRix.EISApp.ControlFile
                         ' TrimEnd removes every trailing "%". Any number from 0 to 65535 is
                         ' accepted here, so "1", "2" and "65535" select PageWidth, FullPage and
                         ' Default.
-                        legacyArg(1) = legacyArg(1).TrimEnd(CChar("%"))
+                        legacyArg(1) = legacyArg(1).TrimEnd("%"c)
                         If (UInt16.TryParse(legacyArg(1), intValue)) Then
                            Me.Settings.Window.Zoom = CType(intValue, EISCRViewSettings.WindowSettings.ZoomLevel)
                         Else
